@@ -560,6 +560,7 @@ Partial Public Class Request
 
                         Else
 
+                            iResult = 0
                             sError = oLanguageTokens.GetTokenValue("[ME_TXT-Wecouldnotupdatebecausetheoldpasswordwasprobablywrong.]", True)
 
                         End If
