@@ -10,7 +10,7 @@ mkdir -p "${2:-$here/run/data}"
 data="$(cd "${2:-$here/run/data}" && pwd)"
 host="$data/.host"
 
-dotnet build "$here/src" -nologo -v q
+dotnet build "$here/src" -nologo -v q -clp:ErrorsOnly
 [ -e "$data/addressmap.txt" ] || cp -r "$here/stubs/seed/." "$data/"
 cp "$here/src/Webmail-pelvezo.net-tokens-en.map" "$data/"
 mkdir -p "$data/registry/LocalMachine/software/cylatia/cylatia" "$host"
