@@ -48,8 +48,8 @@ CONF
 rm -f "$host/fastcgi.sock"
 fastcgi-mono-server4 --applications=/:"$here/src" --socket=unix:"$host/fastcgi.sock" &
 fastcgi=$!
-trap 'kill $fastcgi $nginx 2>/dev/null; wait' EXIT INT TERM
 nginx -c "$host/nginx.conf" -g "daemon off;" &
 nginx=$!
+trap 'kill $fastcgi $nginx 2>/dev/null; wait' EXIT INT TERM
 echo "Serving http://127.0.0.1:$port/default.aspx (data: $data)"
-wait
+wait -n
