@@ -11,11 +11,11 @@ Friend Module DataFolder
         Return CylaTia.Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Application Directory", "", "")
     End Function
 
-    ' A path under the data folder; the callers' backslashes become "/".
+    ' A path under the data folder; the callers' backslashes become "/", and an empty part adds nothing.
     Friend Function PathOf(ByVal ParamArray Parts() As String) As String
         Dim Result As String = Replace(Root(), "\", "/")
         For Each Part As String In Parts
-            Result = Path.Combine(Result, Replace(If(Part, ""), "\", "/").Trim("/"c))
+            Result = Path.Combine(Result, If(Part, "").Replace("\", "/").Trim("/"c))
         Next
         Return Result
     End Function

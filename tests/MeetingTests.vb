@@ -37,10 +37,12 @@ Public Class MeetingTests
         Assert.Contains("Subject: Tentative: Team meeting", QueuedReply("TENTATIVE"))
 
         Dim Masks As String = Bob.Send("Cmd", "GET-FREEBUSY", "StartDate", "2027-01-05 12:00:00", "EndDate", "2027-01-05 17:00:00", "Interval", "60",
-                                       "Attendees", "alice@example.com;bob@example.com;nobody")
-        Assert.Equal({"00000", "00200"}, Regex.Matches(Masks, "<FREEBUSY>(\d*)</FREEBUSY>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
+                                       "Attendees", "alice@example.com;bob@example.com;nobody;carol@elsewhere.test")
+        Assert.Contains("<ADDRESS><![CDATA[carol@elsewhere.test]]></ADDRESS>", Masks)
+        Assert.Equal({"00000", "00200", "00000"}, Regex.Matches(Masks, "<FREEBUSY>(\d*)</FREEBUSY>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
         Assert.Equal("1", Busy(Bob, "2027-01-05 14:30:00", "2027-01-05 15:30:00"))
         Assert.Equal("0", Busy(Bob, "2027-01-05 15:00:00", "2027-01-05 16:00:00"))
+        Assert.Equal("0", WebMailClient.Value(Bob.Send("Cmd", "CHECK-FREEBUSY", "StartDate", "2027-01-05 14:00:00", "EndDate", "2027-01-05 15:00:00", "Attendees", "carol@elsewhere.test"), "RETURNVALUE"))
         Assert.Equal("0", Busy(Bob, "2027-01-05 14:00:00", "2027-01-05 15:00:00", "meeting-1@example.com"))
 
         Assert.Equal("1", WebMailClient.Value(Bob.Send("Cmd", "DECLINE-MEETING", "ID", "meeting-1@example.com"), "RETURNVALUE"))

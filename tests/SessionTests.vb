@@ -12,6 +12,9 @@ Public Class SessionTests
         Dim Client As New WebMailClient()
         Assert.Contains("Invalid Username or Password", Client.Send("Cmd", "LOGIN", "Username", "alice@example.com", "Password", "wrong"))
         Assert.Contains("Invalid Username or Password", Client.Send("Cmd", "LOGIN", "Username", "alice@example.com", "Password", ""))
+        For Each Username As String In {"alice", "@example.com", "alice@"}
+            Assert.Contains("Invalid Username or Password", Client.Send("Cmd", "LOGIN", "Username", Username, "Password", "alice-secret"))
+        Next
         Dim Sync As String = Client.Send("Cmd", "LOGIN", "Username", "alice@example.com", "Password", "alice-secret", "Client", "MESYNC")
         Assert.Equal("5", WebMailClient.Value(Sync, "RETURNVALUE"))
         Assert.Contains("The license for this software prevents access", Sync)
