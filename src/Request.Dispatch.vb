@@ -196,14 +196,23 @@ Partial Public Class Request
 
         Dim oStoreItem As StoreItem = OpenCalendar()
         Dim ItemID As String = GetWebVar("ID", Nothing, SessionValidation.ArgumentShape.Identifier)
+        Dim TimeZone As String = GetWebVar("TimeZone", Nothing, SessionValidation.ArgumentShape.FreeText)
+        Dim Zone As InteropTimeZoneInfo = modTimeZone.GetTimeZonebyID(TimeZone)
         Dim ICAL As String = ""
 
         If Len(ItemID) > 0 AndAlso oStoreItem.GetProperty(ItemID, "ME_ITEM_ID") <> "" Then
-            ICAL = GetAppointmentAsVCal(ItemID, Nothing, "REQUEST", Nothing,
-                CDate(oStoreItem.GetProperty(ItemID, "PR_START_DATE")), CDate(oStoreItem.GetProperty(ItemID, "PR_END_DATE")),
+            ' The stored times are GMT; a timed item is handed on in the zone's local time, to pair with its TZID.
+            Dim StartTime As Date = CDate(oStoreItem.GetProperty(ItemID, "PR_START_DATE"))
+            Dim FinishTime As Date = CDate(oStoreItem.GetProperty(ItemID, "PR_END_DATE"))
+            If Zone IsNot Nothing AndAlso Not BoolFromString(oStoreItem.GetProperty(ItemID, "PR_BNP_AllDayEvent")) Then
+                Dim LocalZone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(Zone.Id)
+                StartTime = TimeZoneInfo.ConvertTimeFromUtc(StartTime, LocalZone)
+                FinishTime = TimeZoneInfo.ConvertTimeFromUtc(FinishTime, LocalZone)
+            End If
+            ICAL = GetAppointmentAsVCal(ItemID, Nothing, "REQUEST", Nothing, StartTime, FinishTime,
                 oStoreItem.GetProperty(ItemID, "PR_LOCATION"), oStoreItem.GetProperty(ItemID, "PR_SUBJECT"), oStoreItem.GetProperty(ItemID, "PR_BODY"),
                 GMT_Offset, oStoreItem.GetProperty(ItemID, "PR_BNP_ReminderSet"), oStoreItem.GetProperty(ItemID, "PR_BNP_ReminderMinutesBeforeStart"),
-                oStoreItem, False, GetWebVar("TimeZone", Nothing, SessionValidation.ArgumentShape.FreeText))
+                oStoreItem, False, TimeZone)
         End If
 
         oStoreItem.CloseFolder()

@@ -216,7 +216,8 @@ Namespace CylaTia.Appointments
         End Function
 
         ' Replaces the VEVENT's property (Name may carry parameters), or adds it before END:VEVENT,
-        ' in the text's own line endings. KeepParameters keeps the stored line's parameters (TZID).
+        ' in the text's own line endings. KeepParameters keeps the stored line's parameters (TZID),
+        ' but a UTC value (one that ends in "Z") is written without a TZID, as RFC 5545 wants.
         Public Shared Function ReplaceVCALPropertyValue(ByVal vCal As String, ByVal Name As String, ByVal Value As String, Optional ByVal Fold As Boolean = False, Optional ByVal FoldQP As Boolean = False, Optional ByVal EventOnly As Boolean = False, Optional ByVal KeepParameters As Boolean = False) As String
             Dim Lines As List(Of String) = SplitLines(vCal)
             Dim Found As List(Of Integer) = PropertyLines(Lines, PropertyName(Name), EventOnly)
@@ -224,7 +225,11 @@ Namespace CylaTia.Appointments
             Dim At As Integer
             If Found.Count > 0 Then
                 At = Found(0)
-                If KeepParameters Then Line = Lines(At).Substring(0, ValueStart(Lines(At))) & Value
+                If KeepParameters Then
+                    Line = Lines(At).Substring(0, ValueStart(Lines(At)))
+                    If Value.EndsWith("Z") Then Line = Regex.Replace(Line, ";TZID=(""[^""]*""|[^;:]*)", "", RegexOptions.IgnoreCase)
+                    Line &= Value
+                End If
                 Lines.RemoveRange(At, PropertyEnd(Lines, At) - At)
             Else
                 At = Lines.FindIndex(Function(l) l.ToUpperInvariant().StartsWith("END:VEVENT"))

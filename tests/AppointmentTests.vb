@@ -32,7 +32,7 @@ Public Class AppointmentTests
         Exported = VCal(Client, "ID", UID, "TimeZone", "Europe/Paris")
         Assert.Contains("LOCATION:Room 5", Exported)
         Assert.Contains("BEGIN:VTIMEZONE" & vbCrLf & "TZID:Europe/Paris", Exported)
-        Assert.Contains("DTSTART;TZID=Europe/Paris:20261221T090000", Exported)
+        Assert.Contains("DTSTART;TZID=Europe/Paris:20261221T100000", Exported)
         Assert.Contains("CLASS:PRIVATE", Exported)
     End Sub
 
