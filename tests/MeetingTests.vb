@@ -19,8 +19,8 @@ Public Class MeetingTests
         Return Directory.GetFiles(Path.Combine(WebMailClient.DataFolder, "queue")).Select(Function(f) File.ReadAllText(f)).Single(Function(m) m.Contains("PARTSTAT=" & PartStat))
     End Function
 
-    Private Shared Function Busy(Client As WebMailClient, Start As String, Finish As String, Optional ID As String = "") As String
-        Return WebMailClient.Value(Client.Send("Cmd", "CHECK-FREEBUSY", "StartDate", Start, "EndDate", Finish, "Attendees", "bob@example.com", "ID", ID), "RETURNVALUE")
+    Private Shared Function Busy(Client As WebMailClient, Start As String, Finish As String, Optional ID As String = "", Optional Attendees As String = "bob@example.com") As String
+        Return WebMailClient.Value(Client.Send("Cmd", "CHECK-FREEBUSY", "StartDate", Start, "EndDate", Finish, "Attendees", Attendees, "ID", ID), "RETURNVALUE")
     End Function
 
     <Fact>
@@ -42,7 +42,7 @@ Public Class MeetingTests
         Assert.Equal({"00000", "00200", "00000"}, Regex.Matches(Masks, "<FREEBUSY>(\d*)</FREEBUSY>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
         Assert.Equal("1", Busy(Bob, "2027-01-05 14:30:00", "2027-01-05 15:30:00"))
         Assert.Equal("0", Busy(Bob, "2027-01-05 15:00:00", "2027-01-05 16:00:00"))
-        Assert.Equal("0", WebMailClient.Value(Bob.Send("Cmd", "CHECK-FREEBUSY", "StartDate", "2027-01-05 14:00:00", "EndDate", "2027-01-05 15:00:00", "Attendees", "carol@elsewhere.test"), "RETURNVALUE"))
+        Assert.Equal("0", Busy(Bob, "2027-01-05 14:00:00", "2027-01-05 15:00:00", , "carol@elsewhere.test"))
         Assert.Equal("0", Busy(Bob, "2027-01-05 14:00:00", "2027-01-05 15:00:00", "meeting-1@example.com"))
 
         Assert.Equal("1", WebMailClient.Value(Bob.Send("Cmd", "DECLINE-MEETING", "ID", "meeting-1@example.com"), "RETURNVALUE"))
