@@ -238,24 +238,28 @@ Partial Public Class Request
             If Not MsMessenger Is Nothing Then iRet = oDirectory.DirectoryEntry_SetProperty(DirectoryLocator, "PR_MSMESSENGER", MsMessenger)
 
             ' the date is in the format yyyy-mm-dd
-            If Not Birthday Is Nothing And Not Birthday = "" Then
-                Dim Bday() As String
-                Dim BirthdayProperty As Date
+            Try
+                If Not Birthday Is Nothing And Not Birthday = "" Then
+                    Dim Bday() As String
+                    Dim BirthdayProperty As Date
 
-                Bday = Split(Birthday, "-")
-                BirthdayProperty = New Date(CInt(Bday(0)), CInt(Bday(1)), CInt(Bday(2)))
-                iRet = oDirectory.DirectoryEntry_SetProperty(DirectoryLocator, "PR_BIRTHDAY", BirthdayProperty)
-            Else
-                iRet = oDirectory.DirectoryEntry_SetProperty(DirectoryLocator, "PR_BIRTHDAY", "")
-            End If
+                    Bday = Split(Birthday, "-")
+                    BirthdayProperty = New Date(CInt(Bday(0)), CInt(Bday(1)), CInt(Bday(2)))
+                    iRet = oDirectory.DirectoryEntry_SetProperty(DirectoryLocator, "PR_BIRTHDAY", BirthdayProperty)
+                Else
+                    iRet = oDirectory.DirectoryEntry_SetProperty(DirectoryLocator, "PR_BIRTHDAY", "")
+                End If
+            Catch ex As Exception
+                ' A birthday that cannot be set is not critical
+            End Try
 
 
-            ' iRet is not assigned by DirectoryEntry_Commit, so the result reported at the end
-            ' comes from whichever call here last set it: the PR_BIRTHDAY write on commit,
-            ' Directory_CreateEntry on create, or RemoveDirectory below when Publish is not 1.
+            ' The result reported at the end comes from whichever call here last set iRet:
+            ' DirectoryEntry_Commit on commit, Directory_CreateEntry on create, or RemoveDirectory
+            ' below when Publish is not 1.
             If DirectoryEntryExists Then
                 ' commit the values
-                oDirectory.DirectoryEntry_Commit()
+                iRet = oDirectory.DirectoryEntry_Commit()
             Else
                 ' commit the values
                 iRet = oDirectory.Directory_CreateEntry()
@@ -370,7 +374,8 @@ Partial Public Class Request
                         LastModifiedDate = oStoreItem.GetProperty(ItemID, "ME_MODIFIED_DATE")
                     End If
                 Catch ex As Exception
-
+                    ' Nothing was stored, so the save is reported as failed.
+                    iRet = 0
                 End Try
 
 

@@ -319,15 +319,20 @@ Partial Public Class Request
                 End If
             End If
 
-            ' A NoEndDate value of 0 means the rule ends. Both COUNT and UNTIL are then appended,
-            ' with UNTIL shifted by -GMTOffset and written as yyyyMMdd"T"HHmmss"Z".
+            ' A NoEndDate value of 0 means the rule ends: COUNT when there is a number of
+            ' occurrences, else UNTIL, shifted by GMTOffset to GMT like the start and written as
+            ' yyyyMMdd"T"HHmmss"Z". A rule never carries both.
             If lngEndDate = 0 Then
                 'ends after x or until specified date
                 lngOccurrences = oStoreItem.GetProperty(ItemID, "PR_BNP_Occurrences")
                 dtmOccUntil = oStoreItem.GetProperty(ItemID, "PR_BNP_PatternEndDate")
-                Dim dtmOccUntilGMT As Date = dtmOccUntil.AddMinutes(-1 * GMTOffset)
+                Dim dtmOccUntilGMT As Date = dtmOccUntil.AddMinutes(GMTOffset)
                 strOccUntil = dtmOccUntilGMT.ToString("yyyyMMdd") & "T" & dtmOccUntilGMT.ToString("HHmmss") & "Z"
-                sRecurrenceRule &= ";COUNT=" & lngOccurrences & ";UNTIL=" & strOccUntil
+                If lngOccurrences > 0 Then
+                    sRecurrenceRule &= ";COUNT=" & lngOccurrences
+                Else
+                    sRecurrenceRule &= ";UNTIL=" & strOccUntil
+                End If
             End If
 
             If lngDayOfWeekMask <> 0 Then
@@ -368,8 +373,16 @@ Partial Public Class Request
         ' Stored text begins "BEGIN:VCALENDAR", so a usable one finds ":VCALENDAR" at index 5.
         ' Empty or unrecognised stored text falls through to the fresh build below.
         If ICAL.IndexOf(":VCALENDAR") > 0 Then
-            ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTSTART", DTStart, False, False, False, True)
-            ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTEND", DTEnd, False, False, False, True)
+            ' A timed item asked for in a zone has that zone's local times, so they take its TZID
+            ' and VTIMEZONE, not the stored ones. Otherwise the stored line's parameters are kept.
+            If bHaveTimeZone And Not blnAllDayEvent Then
+                If ICAL.IndexOf("TZID:" & Trim(ValidTimeZone.Id)) < 0 Then ICAL = ICAL.Insert(ICAL.IndexOf("BEGIN:VEVENT"), Replace(modTimeZone.GenerateVTimeZone(Trim(ValidTimeZone.Id), ValidTimeZone), vbCrLf, If(blnUseCRLF, vbCrLf, vbLf)))
+                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTSTART;TZID=" & Trim(ValidTimeZone.Id), DTStart)
+                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTEND;TZID=" & Trim(ValidTimeZone.Id), DTEnd)
+            Else
+                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTSTART", DTStart, False, False, False, True)
+                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTEND", DTEnd, False, False, False, True)
+            End If
             ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "LAST-MODIFIED", LastModified)
             ' Each property is cleared before it is replaced, so an empty Location, Summary or
             ' Description removes the old value instead of leaving it in the stored text.
@@ -487,7 +500,7 @@ Partial Public Class Request
             ICAL &= "BEGIN:VCALENDAR" & vbCrLf
             ICAL &= "PRODID:-//CylaTia//WebMail 3.0//EN" & vbCrLf
             ICAL &= "VERSION:2.0" & vbCrLf
-            ICAL &= "METHOD:REQUEST" & vbCrLf
+            ICAL &= "METHOD:" & Method & vbCrLf
 
             ' add the calendar timezone info
             Dim ValidTimezoneID As String = ""

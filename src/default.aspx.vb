@@ -203,10 +203,10 @@ Partial Public Class Request
     Shared Function CheckForRTL(ByVal sLang As String) As String
         Dim sTestData As String = ""
         Dim sRTL As String = CylaTia.Administration.Options.GetOptionString("RTL Languages", "", "", "WebMail")
-        ' A comma is appended to both sides so the last entry in the list can match. Example: list
-        ' "ar,he" and lang "he" test "ar,he," for "he,". CompareMethod.Text makes the match
+        ' Commas are put around both, so only a whole entry matches, the last one too. Example: list
+        ' "ar,he" and lang "he" test ",ar,he," for ",he,". CompareMethod.Text makes the match
         ' case-insensitive.
-        If InStr(sRTL & ",", sLang & ",", CompareMethod.Text) > 0 Then
+        If InStr("," & sRTL & ",", "," & sLang & ",", CompareMethod.Text) > 0 Then
             sTestData = " dir=""RTL"" "
         End If
         Return sTestData
@@ -216,7 +216,7 @@ Partial Public Class Request
         Dim sTestData As String = ""
         Dim sRTL As String = CylaTia.Administration.Options.GetOptionString("RTL Languages", "", "", "WebMail")
         ' Uses the same test as CheckForRTL, returning a flag instead of a dir attribute.
-        If InStr(sRTL & ",", sLang & ",", CompareMethod.Text) > 0 Then
+        If InStr("," & sRTL & ",", "," & sLang & ",", CompareMethod.Text) > 0 Then
             Return True
         End If
         Return False
@@ -555,6 +555,7 @@ Partial Public Class Request
 
                             Catch u As Exception
                                 ' Err.Number is the VB error number set for the caught exception.
+                                iResult = 0
                                 sError = oLanguageTokens.GetTokenValue("[ME_TXT-Error(EditLogin)]", True) & ": " & CStr(Err.Number) & " - " & oLanguageTokens.GetTokenValue("[ME_TXT-Anerroroccuredchangingthepasswordof]", True) & " [" & Session("AUTH_USERNAME") & "@" & Session("AUTH_ACCOUNT") & "]."
                             End Try
 

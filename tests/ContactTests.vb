@@ -20,6 +20,7 @@ Public Class ContactTests
         Dim Client As WebMailClient = WebMailClient.LoggedIn("alice")
         Assert.Contains("invalid characters", Client.Send("Cmd", "ADD-CONTACT", "Email", "jö@smith.test"))
         Assert.Contains("Access Denied", Client.Send("Cmd", "ADD-CONTACT", "ID", "a/b", "FirstName", "x"))
+        Assert.Equal("0", WebMailClient.Value(Client.Send("Cmd", "ADD-CONTACT", "ID", New String("a"c, 300), "FirstName", "x"), "RETURNVALUE"))
         Assert.Contains("Access Denied", Client.Send("Cmd", "ADD-CONTACT", "ID", "[bob]", "FirstName", "x"))
         Assert.Contains("Access Denied", Client.Send("Cmd", "ADD-CONTACT", "URI", "MAIL://example.com/bob/Contacts", "FirstName", "x"))
     End Sub

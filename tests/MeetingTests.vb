@@ -1,14 +1,14 @@
 ' Answers to a meeting invite (ACCEPT-, TENTATIVE-, DECLINE-MEETING) and free/busy.
 Public Class MeetingTests
 
-    ' Places alice's invite to bob, a weekly meeting at 15:00 in Paris (14:00 GMT), in bob's Inbox.
-    Private Shared Sub PlaceInvite(MessageID As String, UID As String)
+    ' Places alice's invite to bob, a meeting at 15:00 in Paris (14:00 GMT) repeating by Rule, in bob's Inbox.
+    Private Shared Sub PlaceInvite(MessageID As String, UID As String, Optional Rule As String = "FREQ=WEEKLY;BYDAY=TU")
         Dim Invite As String = String.Join(vbCrLf,
             "From: Alice Example <alice@example.com>", "To: bob@example.com", "Subject: Team meeting", "MIME-Version: 1.0",
             "Content-Type: multipart/mixed; boundary=""b1""", "", "--b1", "Content-Type: text/plain", "", "Please come.", "--b1",
             "Content-Type: text/calendar; method=REQUEST", "Content-Disposition: attachment; filename=""invite.ics""", "",
             "BEGIN:VCALENDAR", "VERSION:2.0", "METHOD:REQUEST", "BEGIN:VEVENT", "UID:" & UID,
-            "DTSTART;TZID=Europe/Paris:20270105T150000", "DTEND;TZID=Europe/Paris:20270105T160000", "RRULE:FREQ=WEEKLY;BYDAY=TU", "SUMMARY:Team meeting",
+            "DTSTART;TZID=Europe/Paris:20270105T150000", "DTEND;TZID=Europe/Paris:20270105T160000", "RRULE:" & Rule, "SUMMARY:Team meeting",
             "ORGANIZER:MAILTO:alice@example.com", "ATTENDEE;PARTSTAT=NEEDS-ACTION:MAILTO:bob@example.com", "END:VEVENT", "END:VCALENDAR", "--b1--", "")
         Directory.CreateDirectory(Path.Combine(WebMailClient.DataFolder, "example.com/bob/Inbox"))
         File.WriteAllText(Path.Combine(WebMailClient.DataFolder, "example.com/bob/Inbox/" & MessageID & ".eml"), Invite)
@@ -52,7 +52,7 @@ Public Class MeetingTests
 
     <Fact>
     Public Sub StoredMeetingIsExportedWithItsRecurrence()
-        PlaceInvite("invite-2", "meeting-2@example.com")
+        PlaceInvite("invite-2", "meeting-2@example.com", "FREQ=WEEKLY;BYDAY=TU;COUNT=3")
         Dim Bob As WebMailClient = WebMailClient.LoggedIn("bob")
         Assert.Equal("1", WebMailClient.Value(Bob.Send("Cmd", "ACCEPT-MEETING", "ID", "invite-2", "Folder", "/Inbox", "Filename", "invite.ics"), "RETURNVALUE"))
         Dim ItemID As String = Directory.GetFiles(Path.Combine(WebMailClient.DataFolder, "example.com/bob/Calendar")).
@@ -60,9 +60,10 @@ Public Class MeetingTests
         Dim Exported As String = WebMailClient.Value(Bob.Send("Cmd", "GET-APPOINTMENT", "ID", ItemID), "VCALENDAR")
         Assert.Contains("DTSTART:20270105T140000Z", Exported)
         Assert.Contains("UID:meeting-2@example.com", Exported)
-        Assert.Contains("RRULE:FREQ=WEEKLY;INTERVAL=1;BYDAY=TU;WKST=SU", Exported)
+        Assert.Contains("RRULE:FREQ=WEEKLY;INTERVAL=1;COUNT=3;BYDAY=TU;WKST=SU" & vbCrLf, Exported)
         Assert.Contains("ORGANIZER:MAILTO:alice@example.com", Exported)
         Assert.Contains("DTSTART;TZID=Europe/Paris:20270105T150000", WebMailClient.Value(Bob.Send("Cmd", "GET-APPOINTMENT", "ID", ItemID, "TimeZone", "Europe/Paris"), "VCALENDAR"))
+        Assert.Contains("DTSTART;TZID=America/New_York:20270105T090000", WebMailClient.Value(Bob.Send("Cmd", "GET-APPOINTMENT", "ID", ItemID, "TimeZone", "America/New_York"), "VCALENDAR"))
     End Sub
 
     <Fact>
