@@ -376,9 +376,10 @@ Partial Public Class Request
             ' A timed item asked for in a zone has that zone's local times, so they take its TZID
             ' and VTIMEZONE, not the stored ones. Otherwise the stored line's parameters are kept.
             If bHaveTimeZone And Not blnAllDayEvent Then
-                If ICAL.IndexOf("TZID:" & Trim(ValidTimeZone.Id)) < 0 Then ICAL = ICAL.Insert(ICAL.IndexOf("BEGIN:VEVENT"), Replace(modTimeZone.GenerateVTimeZone(Trim(ValidTimeZone.Id), ValidTimeZone), vbCrLf, If(blnUseCRLF, vbCrLf, vbLf)))
-                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTSTART;TZID=" & Trim(ValidTimeZone.Id), DTStart)
-                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTEND;TZID=" & Trim(ValidTimeZone.Id), DTEnd)
+                Dim ZoneID As String = Trim(ValidTimeZone.Id)
+                If ICAL.IndexOf("TZID:" & ZoneID) < 0 Then ICAL = ICAL.Insert(ICAL.IndexOf("BEGIN:VEVENT"), Replace(modTimeZone.GenerateVTimeZone(ZoneID, ValidTimeZone), vbCrLf, If(blnUseCRLF, vbCrLf, vbLf)))
+                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTSTART;TZID=" & ZoneID, DTStart)
+                ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTEND;TZID=" & ZoneID, DTEnd)
             Else
                 ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTSTART", DTStart, False, False, False, True)
                 ICAL = AppointmentItem.ReplaceVCALPropertyValue(ICAL, "DTEND", DTEnd, False, False, False, True)
