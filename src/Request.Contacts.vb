@@ -27,7 +27,7 @@ Partial Public Class Request
     ''' </summary>
     Private Sub Contact_Save(ByVal ItemID As String, ByVal Folder As String, ByVal Mode As Integer)
 
-        Dim ValidEntry As Boolean
+        Dim PersonalEntry As Boolean
 
         Dim iRet As Integer
         iRet = 0
@@ -35,7 +35,7 @@ Partial Public Class Request
         Dim LastModifiedDate As String
         LastModifiedDate = "0"
 
-        Dim ValidEmail As Boolean
+        Dim PublishEntry As Boolean
 
         Dim oDirectory As Directory
 
@@ -142,29 +142,26 @@ Partial Public Class Request
         ' and "Smith" give "Jo Smith"; two empty names give a single space.
         If Len(Trim(FullName)) = 0 Then FullName = Trim(FirstName) & " " & Trim(LastName)
 
-        ' get the store connection string
-        Dim SourceInfo As String
+        PersonalEntry = False
 
-        ValidEntry = False
-
-        ValidEmail = False
+        PublishEntry = False
 
         ' Check the publish method
         If Not Publish Is Nothing Then
             Try
                 ' Only a value that converts to 1 publishes. Nothing, other numbers or non-numeric
-                ' text leave ValidEmail False, and a failed conversion is caught rather than
+                ' text leave PublishEntry False, and a failed conversion is caught rather than
                 ' raised.
-                ValidEmail = CInt(Publish) = 1
+                PublishEntry = CInt(Publish) = 1
             Catch ex As Exception
-                ValidEmail = False
+                PublishEntry = False
             End Try
         End If
 
         oDirectory = New Directory
         Dim DirectoryEntryExists As Boolean
 
-        ValidEntry = False
+        PersonalEntry = False
         DirectoryEntryExists = False
 
         If Not IsNothing(ItemID) Then
@@ -172,14 +169,11 @@ Partial Public Class Request
             ' matches mailbox "Jo". Every other id, including Nothing, is saved to the mailbox
             ' store.
             If ItemID.ToUpper = "[" & SelectedUser.Mailbox.ToUpper & "]" Then
-                ValidEntry = True
+                PersonalEntry = True
             End If
         End If
 
-        If ValidEntry = True Then
-            ' override the username
-            SourceInfo = "VCF://" & SelectedUser.Postoffice & "/" & SelectedUser.Mailbox & "/$VCFROOT/[" & SelectedUser.Mailbox & "]"
-
+        If PersonalEntry = True Then
             iRet = oDirectory.DirectoryEntry_Clear
 
             iRet = oDirectory.Directory_ClearFilter
@@ -280,7 +274,7 @@ Partial Public Class Request
             ' The entry is always written first and only then handed to RemoveDirectory when
             ' Publish is not 1, so a personal contact saved without publishing does not stay
             ' listed.
-            If Not ValidEmail Then
+            If Not PublishEntry Then
                 ' remove directory entry 
                 If DirectoryEntryExists Then
                     oDirectory.DisplayName = ""
@@ -315,7 +309,7 @@ Partial Public Class Request
                 Try
                     ' Mode 0 creates the item. Any other mode only sets properties on the existing
                     ' id.
-                    If Mode = 0 Then
+                    If Mode = CONTACT_ADD_MODE Then
                         oStoreItem.CreateItem(ItemID)
                     End If
 
@@ -394,9 +388,9 @@ Partial Public Class Request
 
         ' Mode 0 answers ADD-CONTACT with notify type ADD, and Mode 1 answers EDIT-CONTACT with
         ' MOD.
-        If Mode = 0 Then
+        If Mode = CONTACT_ADD_MODE Then
             Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""ADD-CONTACT"">" & vbCrLf)
-        ElseIf Mode = 1 Then
+        ElseIf Mode = CONTACT_EDIT_MODE Then
             Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""EDIT-CONTACT"">" & vbCrLf)
             NotifyType = "MOD"
         End If
@@ -406,7 +400,6 @@ Partial Public Class Request
         If iRet = 1 Then
             ' NOTIFY EVENTS
             Dim Notify As CylaTia.Connections.Notify
-            Dim iCount As Integer
             Dim MessageText As String
 
             Notify = New CylaTia.Connections.Notify
@@ -414,7 +407,7 @@ Partial Public Class Request
 
             ' Implement notification in webmail
             MessageText = Notify.BuildGenericResponseHeader(NotifyType, "MSG", SelectedUser.Postoffice, SelectedUser.Mailbox, "Contacts", "", Notify.FormatDelimitedMessageList(ItemID, ","))
-            iCount = Notify.SendToAllClients(SelectedUser.Postoffice, SelectedUser.Mailbox, RelativeFolderPath, "WEBMAIL", MessageText, MessageText.Length)
+            Notify.SendToAllClients(SelectedUser.Postoffice, SelectedUser.Mailbox, RelativeFolderPath, "WEBMAIL", MessageText, MessageText.Length)
 
 
             Response.Write("<RETURNVALUE>1</RETURNVALUE>" & vbCrLf)
