@@ -50,7 +50,6 @@ Partial Public Class Request
         Dim strAttendees As String()
         Dim strICalAttendees As String
         Dim Attendee As String
-        Dim AttendeeAddress As String
         Dim ICAL As String
         Dim bUseGMT As Boolean
         Dim DTStart As String
@@ -59,7 +58,6 @@ Partial Public Class Request
         Dim DTStamp As String
         Dim AllDayEvent As String
         Dim ICalClass As String
-        Dim ICalStatus As String
         Dim ICalImportance As String
         Dim BusyStatus As String
         Dim RecurrenceType As Long
@@ -67,8 +65,6 @@ Partial Public Class Request
         Dim ReminderTrigger As String
         Dim RecurrenceVal As Long
         Dim strRecurrenceVal As String
-        Dim bIsRecurring As Boolean
-        Dim lngFrequency As Long
         Dim lngInterval As Long
         Dim lngDayOfWeekMask As Long
         Dim lngDayOfMonth As Long
@@ -78,16 +74,12 @@ Partial Public Class Request
         Dim lngOccurrences As Long
         Dim strOccUntil As String
         Dim dtmOccUntil As Date
-        Dim strInstance As String
         Dim strDayOfWeek As String
         Dim dtmStart As Date
         Dim dtmEnd As Date
 
-        Dim objAppt As CylaTia.Appointments.AppointmentItem = New CylaTia.Appointments.AppointmentItem()
-
         bUseGMT = True
 
-        Dim strTimeZone_IANA As String
         Dim ValidTimeZone As InteropTimeZoneInfo = modTimeZone.GetTimeZonebyID(TimeZone)  ' returns nothing if TimeZone = "-1" (the default)
 
         Dim bHaveTimeZone As Boolean = True
@@ -114,10 +106,9 @@ Partial Public Class Request
 
         ' An all-day event keeps only the date part and drops the GMT shift, so its start and end
         ' are written as midnight dates, not as times moved by the offset.
-        If Not IsNothing(blnAllDayEvent) And blnAllDayEvent = True Then
+        If blnAllDayEvent = True Then
             'just set the date part - shouldn't be relying on anyone else setting these correctly
             bUseGMT = False
-            dtmStart = oLocalStartTime
             dtmStart = New Date(oLocalStartTime.Year, oLocalStartTime.Month, oLocalStartTime.Day)
             dtmEnd = New Date(oLocalFinishTime.Year, oLocalFinishTime.Month, oLocalFinishTime.Day)
         Else
