@@ -473,15 +473,11 @@ Partial Public Class Request
 
 
         Dim Message As MailMessage
-        Dim Appointment As CylaTia.Appointments.AppointmentItem
-        Dim AppointmentContent As String
         ' Subject and description come from the response vCalendar built by the caller, not from
         ' the stored item.
         Dim Description As String = CylaTia.Appointments.AppointmentItem.GetVCALPropertyValueAsUTF8(VCal, "DESCRIPTION", "")
         Dim Subject As String = CylaTia.Appointments.AppointmentItem.GetVCALPropertyValueAsUTF8(VCal, "SUMMARY", "")
         Dim Method As String
-
-        AppointmentContent = Subject
 
         If ResponseType = 3 Then
             Method = "CANCEL"
@@ -508,12 +504,8 @@ Partial Public Class Request
         If Method = "CANCEL" And OrganiserAddress.Length = 0 Then Return 1
 
 
-        Appointment = New CylaTia.Appointments.AppointmentItem
-
-
         If Message.ResolveRecipients(False) = True Then
 
-            Dim Result As Boolean = True
             Dim FromString As String
             Dim ToString As String
             Dim Body As String
@@ -531,7 +523,7 @@ Partial Public Class Request
                 Body = VCal
 
             Else
-                Body = AppointmentContent & vbCrLf
+                Body = Subject & vbCrLf
 
                 Body = Body & vbCrLf & "Description: " & vbCrLf & "====================" & vbCrLf & Description & vbCrLf
 
@@ -539,7 +531,7 @@ Partial Public Class Request
 
             Message.FromRecipients = FromString
             Message.ToRecipients = ToString
-            Message.FlagStatus = CStr(0)
+            Message.FlagStatus = "0"
             Message.Subject = Subject
             Message.Body = Body
 
@@ -631,7 +623,6 @@ Partial Public Class Request
         Dim Mailboxes As List(Of KeyValuePair(Of String, String))
         Dim EndDate As Date
         Dim StartDate As Date
-        Dim Result As Integer
         Dim Interval As Long
         Dim ReturnValue As Long
         Dim Appointments As AppointmentItems
@@ -733,7 +724,7 @@ Partial Public Class Request
         Response.Write("<RETURNVALUE>" & ReturnValue & "</RETURNVALUE>" & vbCrLf)
         Response.Write("</BASEELEMENT>")
 
-        Return Result
+        Return 0
 
     End Function
 
