@@ -213,7 +213,6 @@ Partial Public Class Request
     End Function
 
     Public Shared Function IsRTL(ByVal sLang As String) As Boolean
-        Dim sTestData As String = ""
         Dim sRTL As String = CylaTia.Administration.Options.GetOptionString("RTL Languages", "", "", "WebMail")
         ' Uses the same test as CheckForRTL, returning a flag instead of a dir attribute.
         If InStr("," & sRTL & ",", "," & sLang & ",", CompareMethod.Text) > 0 Then
@@ -394,7 +393,6 @@ Partial Public Class Request
             '---------------------------------------------------------------------------------
             If GetWebVar("URI", Nothing, SessionValidation.ArgumentShape.Any) <> "" Then
 
-                Dim webmailsec As New Security
                 ' A URI takes precedence over Folder. Forward slashes become backslashes, e.g.
                 ' "/Inbox/Sub" becomes "\Inbox\Sub".
                 RelativeFolderPath = Replace(Security.GetResourceFromURI(GetWebVar("URI", Nothing, SessionValidation.ArgumentShape.Any)), "/", "\")
@@ -659,7 +657,7 @@ Partial Public Class Request
         If Options.CanConfigureAutoResponder(Session("POSTOFFICE"), Session("AUTH_USERNAME")) = False Then
             iResult = 0
             sError = "Configuring of auto response not permitted to this user"
-            GoTo Exit_to_nowhere
+            GoTo Write_Result
         End If
 
         Dim oMailbox As New CylaTia.Administration.Mailbox
@@ -698,7 +696,7 @@ Partial Public Class Request
         iResult = 1
 
 
-Exit_to_nowhere:
+Write_Result:
 
         Response.Write("<BASEELEMENT SCHEMA=""RESULT"" METHOD=""" & HttpUtility.HtmlEncode(Cmd) & """>" & vbCrLf)
         Response.Write("<RETURNVALUE>" & iResult & "</RETURNVALUE>")
