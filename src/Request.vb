@@ -70,7 +70,7 @@ Partial Public Class Request
         Dim lngDayOfMonth As Long
         Dim lngMonthOfYear As Long
         Dim lngRecurrenceInstance As Long
-        Dim lngEndDate As Long
+        Dim lngNoEndDate As Long
         Dim lngOccurrences As Long
         Dim strOccUntil As String
         Dim dtmOccUntil As Date
@@ -278,7 +278,7 @@ Partial Public Class Request
             lngDayOfMonth = oStoreItem.GetProperty(ItemID, "PR_BNP_RecurrenceDayOfMonth")
             lngMonthOfYear = oStoreItem.GetProperty(ItemID, "PR_BNP_RecurrenceMonthOfYear")
             lngRecurrenceInstance = AppointmentItem.RecurInstanceFromString(oStoreItem.GetProperty(ItemID, "PR_BNP_RecurrenceInstance"))
-            lngEndDate = oStoreItem.GetProperty(ItemID, "PR_BNP_NoEndDate")
+            lngNoEndDate = oStoreItem.GetProperty(ItemID, "PR_BNP_NoEndDate")
             ' The month is adjusted before the day of month on purpose:
             ' AdjustRecurrenceMonthOfYear must receive the unadjusted lngDayOfMonth. Both use
             ' -GMTOffset because dtmStart has already been shifted to GMT.
@@ -313,7 +313,7 @@ Partial Public Class Request
             ' A NoEndDate value of 0 means the rule ends: COUNT when there is a number of
             ' occurrences, else UNTIL, shifted by GMTOffset to GMT like the start and written as
             ' yyyyMMdd"T"HHmmss"Z". A rule never carries both.
-            If lngEndDate = 0 Then
+            If lngNoEndDate = 0 Then
                 'ends after x or until specified date
                 lngOccurrences = oStoreItem.GetProperty(ItemID, "PR_BNP_Occurrences")
                 dtmOccUntil = oStoreItem.GetProperty(ItemID, "PR_BNP_PatternEndDate")

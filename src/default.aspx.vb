@@ -372,15 +372,15 @@ Partial Public Class Request
             ' Reset the web request settings if necessary - this should always now be in the session or in the cache
             '---------------------------------------------------------------------------------
 
-            Dim sLang As String
+            Dim sTokenMapFile As String
 
             ' Path example: with lang "en" this gives "<Application
             ' Directory>\Webmail-pelvezo.net-tokens-en.map".
-            sLang = Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Application Directory", "", "") & "\Webmail-pelvezo.net-tokens-" & Session("lang") & ".map"
+            sTokenMapFile = Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Application Directory", "", "") & "\Webmail-pelvezo.net-tokens-" & Session("lang") & ".map"
 
             ' Every command handler that writes a translated message uses oLanguageTokens, so this
             ' must be set before ProcessCommand.
-            oLanguageTokens = New LanguageTokens(sLang, False)
+            oLanguageTokens = New LanguageTokens(sTokenMapFile, False)
             oWebRequest.oLanguageTokens = oLanguageTokens
 
             ' Work out the browser type
